@@ -1,0 +1,6 @@
+Namespace Cylaza.Mediware.CAS.Core
+
+    Public Class UserRightsDto
+        Public Property Delete As Boolean
+    End Class
+End Namespace

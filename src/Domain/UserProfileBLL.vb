@@ -1,0 +1,5 @@
+Namespace Cylaza.Mediware.CAS.Domain
+
+    Public Class UserProfileBLL
+    End Class
+End Namespace
