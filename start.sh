@@ -31,7 +31,7 @@ http {
     }
 }
 CONF
-MONO_IOMAP=all setsid fastcgi-mono-server4 /applications=/:$SITE /socket=tcp:127.0.0.1:9095 >$RUN/fastcgi.log 2>&1 </dev/null &
+setsid fastcgi-mono-server4 /applications=/:$SITE /socket=tcp:127.0.0.1:9095 >$RUN/fastcgi.log 2>&1 </dev/null &
 nginx -c $RUN/nginx.conf
 for i in $(seq 60); do curl -sfo /dev/null http://127.0.0.1:8095/SignIn.axd && break; sleep 1; done
 echo "The CSSD machine schedule: http://127.0.0.1:8095/CSSDSchedule.aspx"

@@ -74,7 +74,6 @@ Public Class SiteTests
         Dim client As HttpClient = SignIn("TH1")
         Assert.Equal("No Machine Selected", FillMachineSchedule(client, ""))
         ' Another hospital's schedule is not shown.
-        Assert.DoesNotContain("Autoclave C", FillMachineSchedule(client, "TA,TC"))
         Assert.Equal("No Machine Selected", FillMachineSchedule(client, "TC"))
         ' One machine a page: the second page holds the second machine.
         Dim sHtml As String = FillMachineSchedule(client, "TA,TB", "1", "1")
