@@ -339,6 +339,7 @@ Partial Public Class CSSD_CSSDSchedule
 
                             If nSlots = 0 Then nSlots = 1
                             dFromDate = dFromDate.AddMinutes(row.Item("SlotDuation") * nSlots)
+                            nSlots = 1
                         End While
                         sresult.AppendLine("<div class='WCPer' style='height:50px;float:left;'>&nbsp;</div>")
                     Next
