@@ -67,9 +67,9 @@ Partial Public Class CSSD_CSSDSchedule
                     dFromDate = Date.Today
                 End If
             End If
-            Dim vc As System.Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture("en-GB")
+            Dim enGB As System.Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture("en-GB")
 
-            Dim dtf As System.Globalization.DateTimeFormatInfo = vc.DateTimeFormat
+            Dim dtf As System.Globalization.DateTimeFormatInfo = enGB.DateTimeFormat
 
 
             Dt = oBLL.GetScheduleForMachine(paramData("Machines"), dFromDate, dFromDate, CType(System.Web.HttpContext.Current.Session("HoCode"), String))
@@ -102,25 +102,25 @@ Partial Public Class CSSD_CSSDSchedule
                             nSlotCount = nSlotCount + 1
                             strtimestring = String.Format("{0} {1}", Format(dFromDate, "dd/MM/yyyy"), dSlotDateTime.ToString("HH:mm", CultureInfo.InvariantCulture))
 
-                            Dim dSlotDateTime1 As DateTime = Convert.ToDateTime(strtimestring, dtf)
-                            Dim endtime As Date = dSlotDateTime1.AddMinutes(row("SlotDuation"))
+                            Dim dSlotStart As DateTime = Convert.ToDateTime(strtimestring, dtf)
+                            Dim endtime As Date = dSlotStart.AddMinutes(row("SlotDuation"))
                             If dSlotDateTime >= row("BreakStartTime") And dSlotDateTime < row("BreakEndTime") Then
                                 nTimeSlot = DateDiff(DateInterval.Minute, CType(row("BreakStartTime"), Date), CType(row("BreakEndTime"), Date))
                                 nSlots = nTimeSlot / row("SlotDuation")
                                 sresult.AppendLine("<div class='blue WCPer' >" & dSlotDateTime.ToString("HH:mm", CultureInfo.InvariantCulture) & " - Break</div>")
 
                             Else
-                                If (oBLL.checkWhetherBooked(row("MachineCode").ToString(), dSlotDateTime1)) Then
+                                If (oBLL.checkWhetherBooked(row("MachineCode").ToString(), dSlotStart)) Then
 
                                     Dim sPtnt As String
 
                                     Slotname = ""
                                     Slotname = "<img src='img/confirm.png' border='0'  class='Confirmed' />"
 
-                                    sPtnt = oBLL.GetPersonName(row("MachineCode").ToString(), dSlotDateTime1)
+                                    sPtnt = oBLL.GetPersonName(row("MachineCode").ToString(), dSlotStart)
                                     Dim sstart As String
                                     sstart = ""
-                                    If Date.Now >= dSlotDateTime1 And Date.Now <= endtime Then
+                                    If Date.Now >= dSlotStart And Date.Now <= endtime Then
                                         sstart = "</font> <font color='gray'> | </font> Process Started&nbsp;" & "<img style='width:20px;height:20px;position:absolute;margin-top:-3px;' src='../img/circle-loading.gif' />"
                                     Else : sstart = ""
                                     End If
