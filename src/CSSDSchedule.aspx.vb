@@ -83,7 +83,7 @@ Partial Public Class CSSD_CSSDSchedule
                 nCurrentPage = paramData("Page")
                 nDisplayCount = paramData("DisplayCount")
                 Dim strtimestring As String
-                For Each row As Object In Dt.Rows
+                For Each row As DataRow In Dt.Rows
                     '  ScheduleCode, DocCode, DocName, Speciality, ScheduleTitle, DateString, FromTime, ToTime, BreakStartTime, 
                     ' BreakEndTime, SlotDuation, BlockReason, MachineCode, MachineName
                     nCurrentCount = nCurrentCount + 1
@@ -124,7 +124,7 @@ Partial Public Class CSSD_CSSDSchedule
                                         sstart = "</font> <font color='gray'> | </font> Process Started&nbsp;" & "<img style='width:20px;height:20px;position:absolute;margin-top:-3px;' src='../img/circle-loading.gif' />"
                                     Else : sstart = ""
                                     End If
-                                    Slotname = Slotname + "<span style='color:navy;'  class='AppTime'> Booked By : " + System.Web.HttpUtility.HtmlEncode(StrConv(sPtnt, VbStrConv.ProperCase)) + "<font color='gray'> | </font> <font color='maroon'> Slot : " + dSlotDateTime.ToString("HH:mm", CultureInfo.InvariantCulture) + "<font color='green'>" + CType(sstart, String) + " </font>  </span> "
+                                    Slotname = Slotname + "<span style='color:navy;'  class='AppTime'> Booked By : " + System.Web.HttpUtility.HtmlEncode(StrConv(sPtnt, VbStrConv.ProperCase)) + "<font color='gray'> | </font> <font color='maroon'> Slot : " + dSlotDateTime.ToString("HH:mm", CultureInfo.InvariantCulture) + "<font color='green'>" + sstart + " </font>  </span> "
 
 
                                     sslotclick = sslotclick + " data-mode='AS'"
@@ -168,7 +168,7 @@ Partial Public Class CSSD_CSSDSchedule
 
                         Next
                         sresult.AppendLine("<input type='hidden' id='txtCurPage' value='" & nCurrentPage & "'/>")
-                        sresult.AppendLine("<input type='hidden' id='txtPageCount' value='" & Math.Ceiling(CType(nTotalMachines / nDisplayCount, Double)) - 1 & "'/>")
+                        sresult.AppendLine("<input type='hidden' id='txtPageCount' value='" & Math.Ceiling(nTotalMachines / nDisplayCount) - 1 & "'/>")
                         sresult.AppendLine("<input type='hidden' id='txtCurDate' value='" & dFromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "'/>")
 
                         sresult.AppendLine(" </div>")
@@ -356,7 +356,7 @@ Partial Public Class CSSD_CSSDSchedule
             Next
             sresult.AppendLine(FillAppSummary(dtAppointments, dCurDate, dCurDate, sMachines))
             sresult.AppendLine("<input type='hidden' id='txtCurPage' value='" & nCurrentPage & "'/>")
-            sresult.AppendLine("<input type='hidden' id='txtPageCount' value='" & Math.Ceiling(CType(nMachines / nDispCount, Double)) - 1 & "'/>")
+            sresult.AppendLine("<input type='hidden' id='txtPageCount' value='" & Math.Ceiling(nMachines / nDispCount) - 1 & "'/>")
             sresult.AppendLine("<input type='hidden' id='txtCurDate' value='" & dCurDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "'/>")
             sresult.AppendLine("</div>")
             Response.Write(sresult.ToString)
